@@ -30,8 +30,7 @@ Module BackupXML
         If oEndBatch Then
             Dim ms As Double
             ms = Now.Millisecond
-            ' Windows paths ignore case, so this is the same folder as the PolEvt path below.
-            createIfNoDir(localFolder & "polEvt")
+            createIfNoDir(localFolder & "PolEvt")
             ' Milliseconds are padded to 3 digits and NetID to 6. For example, ms 7 gives "007"
             ' and NetID 42 gives "000042".
             fromqueue = localFolder & "PolEvt\" & Format(Now, "yyMMdd_HHmmss") & "_" & Right("00" & CStr(ms), 3) & "_" & Right("00000" & CStr(m_NetID), 6)

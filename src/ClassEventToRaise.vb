@@ -34,7 +34,7 @@ Class ClassEventToRaise
 
 	End Sub
 	''' <summary>
-	''' Values are set explicitly from 1 to 16. No member has the value 0, which EventType returns
+	''' Values are set explicitly from 1 to 17. No member has the value 0, which EventType returns
 	''' on a failed read.
 	''' </summary>
 	Public Enum RaiseTypes
@@ -56,6 +56,7 @@ Class ClassEventToRaise
 		IOChangedModbusFromUC = 14
 		DDSErrorFromUC = 15
 		NetworkReflexFromUC = 16
+		errortrt = 17
 	End Enum
 	Public Property EventType() As RaiseTypes
 		Get

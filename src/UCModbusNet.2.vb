@@ -488,13 +488,17 @@ ToSendReconnectErr:
                             ByVal Result As Long, ByVal Key As String, _
                                   Optional ByVal CtrAddress As Long = 0, _
                                   Optional ByVal ErrorNumber As String = "", Optional ByVal ErrorDesc As String = "", _
-                                  Optional ByVal Location As String = "", Optional ByVal Answer As String = "", Optional ByVal Array() As Short = Nothing)
+                                  Optional ByVal Location As String = "", Optional ByVal Answer As String = "", Optional ByVal Array() As Short = Nothing, _
+                                  Optional ByVal MsgID As String = "", Optional ByVal MsgLength As Byte = 0)
 
         Dim newEvent As New ClassEventToRaise
         newEvent.Result = Result
         newEvent.RaiseKey = Key
         newEvent.EventType = EventType
         newEvent.ErrorNumber = ErrorNumber
+        newEvent.ErrorDesc = ErrorDesc
+        newEvent.MsgID = MsgID
+        newEvent.MsgLength = MsgLength
         newEvent.Location = Location
         newEvent.CtrAddress = CtrAddress
         newEvent.Answer = Answer
@@ -672,6 +676,7 @@ WriteOnceError:
 
         End While
 
+        WriteSync = CType(SyncQuery.Result, Short)
         DebugString(Now & " Write Sync exited normally" & vbCrLf, DebugLevelType.Functional)
 
         Exit Function

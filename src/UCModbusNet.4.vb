@@ -4,51 +4,6 @@ Imports System.Threading
 Partial Public Class UCModbusNet
     Inherits System.Windows.Forms.UserControl
     Implements INotifyPropertyChanged
-    Public Event errortrt As errortrtEventHandler
-    Public mycallbackfunc As ModuleModBus.CallbackFunc
-    Private ToSendasyncOp As AsyncOperation
-    Private m_PollingTimeOut As Integer
-    Private m_NetID As Integer
-    Private m_minSecondError As Integer
-    Private ConnectionStatus As Boolean
-    Private CloseThreads As Boolean
-    Private Simulated As Boolean
-    Private TryingToTerminate As Boolean
-    Private millisecondsTimeout As Long 'TIMEOUT OF ALL ACTIONS BUT THE DC ONES
-    Private bStopConnecting As Boolean
-    Private localFolder As String
-    Private TryingToConnect As Boolean
-    Private ToSendMutex, NotificationMutex As Threading.ManualResetEvent
-    Private bSendEventEnded As Boolean
-    Private FirstErrorDate As Date
-    Private ShouldReconnect, m_TriedToConnect As Boolean
-    Private myBaudRate As Long
-    Private myParity, myDatabits, myStopBits As Byte
-    Private myTimeout As Integer
-    Private myLocalPath As String
-    ''' <summary>
-    ''' Wait in milliseconds after closing a serial link.
-    ''' </summary>
-    Private Const DefaultPingTimeout As Integer = 500
-    ''' <summary>
-    ''' Polling interval in milliseconds while waiting for a reconnection attempt to finish.
-    ''' </summary>
-    Private Const DefaultWaitNextPing As Integer = 20
-    Private HasHook As Boolean 'indique si on a hooke le process master puis l'ait unhooke
-    Public m_maxRetry As Integer
-    Private lastQueryType As QueryTypes
-    Private WriteOnceBuff As Collection 'enables replacing EQU testing with and event based structure
-    Public ColEventsToRaise As Collection 'enables replacing EQU testing with and event based structure
-    Private isMODEM As Boolean 'if a modem is used, dont ping
-    Private isTCP As Boolean
-    Private IdConnect As Integer
-    Dim cl As CollectionLoop
-    Dim currentIndex As Long
-    Dim BeetweenNotification As Boolean
-    Private ReadOnceBuff As Collection 'holds the queries to be sent
-    Private DLLversion As Long
-    Friend onToSendCompletedDelegate As System.Threading.SendOrPostCallback
-    Public SleepingDelay As Integer
 
 #Region " Intelligent Stuff "
     ' si SetConnectionString n'a pas été jouee sur isTCP ou modem tombe dans un cas d'erreur
@@ -287,8 +242,6 @@ ehUserControl_Terminate:
 #End Region
 
 #Region "Properties"
-    Private WithEvents timer1 As System.Timers.Timer
-    Private Timerlisten As System.Timers.Timer
     Sub UserControl_InitProperties()
         On Error GoTo ehUserControl_InitProperties
         BeetweenNotification = False
@@ -298,9 +251,6 @@ ehUserControl_Terminate:
 ehUserControl_InitProperties:
         RaiseEvent errortrt(Err.Number, Err.Description, "UCModbusNet UserControl_InitProperties - m_NetID " & m_NetID)
     End Sub
-    Const m_def_Delay = 50
-    Dim m_wantDebug As Boolean
-    Private m_Delay As Integer
     Public Property wantDebug() As Boolean
         Get
             On Error Resume Next

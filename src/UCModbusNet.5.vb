@@ -21,7 +21,7 @@ Partial Public Class UCModbusNet
     Private cl As CollectionLoop = New CollectionLoop
     Private ReadOnceBuff As Collection = New Collection
     Private queuesHandler As ClassQueuesHandler = New ClassQueuesHandler
-    Private Timerlisten As System.Timers.Timer = New System.Timers.Timer
+    Private WithEvents Timerlisten As System.Timers.Timer = New System.Timers.Timer
 
 ''' <summary>
 ''' Returns True only when a connection ID was obtained. For a modem connection neither branch runs,
@@ -67,7 +67,7 @@ Private Function myConnect() As Boolean
         ' bStopConnecting is checked just before the connect call; a stop request is treated like
         ' a failed connect (-1).
         If Not bStopConnecting Then
-            res = ModuleModBus.new2ConnectWELDAVIK(0, CInt(myport), myTimeout, sc, myProtocol, PwdStructure)
+            res = ModuleModBus.new2ConnectDDS(0, CInt(myport), myTimeout, sc, myProtocol, PwdStructure)
         Else
             res = -1
         End If
@@ -154,7 +154,7 @@ Private Sub GetComponentVersion()
     p = InStr(localFolder, "file:\")
     If p > 0 Then localFolder = Mid(localFolder, p + 6)
 
-    Dim myfile As String = localFolder & "\uc.dll"
+    Dim myfile As String = System.Reflection.Assembly.GetExecutingAssembly.Location
     ' A missing or unreadable file is ignored; m_fileversion then stays empty in the banner.
     Try
         myversion = FileVersionInfo.GetVersionInfo(myfile)
@@ -271,7 +271,7 @@ End Function
 ''' Keep-alive check: if no listen event arrived for m_EventModeKeepAlive seconds, the connection is
 ''' closed and reopened. On Error Resume Next skips a failing step and still runs the rest.
 ''' </summary>
-Private Sub TimerListen_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
+Private Sub TimerListen_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timerlisten.Elapsed
     '02.10.2008 4.1.7.0 status stays to connected even if connection is lost
 
     On Error Resume Next
@@ -351,7 +351,7 @@ Private Sub timer1_Elapsed1(ByVal sender As Object, ByVal e As System.Timers.Ela
                     RaiseEvent TPLChanged(EventItem.RaiseKey, EventItem.data)
                 Case ClassEventToRaise.RaiseTypes.TPLErrorLoop
                     RaiseEvent TPLErrorLoop(EventItem.Result, EventItem.RaiseKey)
-                Case ClassEventToRaise.RaiseTypes.TPLAlarm
+                Case ClassEventToRaise.RaiseTypes.AlarmOnBus2
                     RaiseEvent AlarmOnBus2(EventItem.CtrAddress, EventItem.data, EventItem.MsgLength)
                 Case ClassEventToRaise.RaiseTypes.NeedPolling
                     RaiseEvent NeedPolling(EventItem.CtrAddress, EventItem.data, EventItem.MsgLength)

@@ -66,7 +66,7 @@ Partial Public Class UCModbusNet
                                 RaiseEvent NeedPolling(EventToRaise.CtrAddress, EventToRaise.Data, CByte(EventToRaise.MsgLength))
                             Case ClassEventToRaise.RaiseTypes.GotEvent
                                 RaiseEvent GotEvent(EventToRaise.CtrAddress, EventToRaise.Data, CByte(EventToRaise.MsgLength))
-                            Case ClassEventToRaise.RaiseTypes.error_trt
+                            Case ClassEventToRaise.RaiseTypes.errortrt
                                 RaiseEvent errortrt(CStr(EventToRaise.Result), EventToRaise.MsgID, EventToRaise.Location)
                             Case ClassEventToRaise.RaiseTypes.DC
                                 RaiseEvent dc(EventToRaise.RaiseKey)

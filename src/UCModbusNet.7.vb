@@ -73,7 +73,7 @@ Partial Public Class UCModbusNet
 ' A short array or failed conversion lands here and returns whatever was built so far.
 Gestion_Err:
     End Function
-    Private Sub writeEventToFile(ByRef oPolMsg As BaseClass.PollingMessage, ByRef oXmlToWrite As XmlDocument, ByRef oEndBatch As Boolean)
+    Private Sub writeEventToFile(ByRef oPolMsg As PollingMessage, ByRef oXmlToWrite As XmlDocument, ByRef oEndBatch As Boolean)
         On Error GoTo Gestion_Err
         ' The store is skipped only when the batch ends with no XML; any exception is swallowed.
         If Not (oEndBatch And oXmlToWrite Is Nothing) Then

@@ -71,7 +71,7 @@ Partial Public Class UCModbusNet
     Public Event UCDebugInfo As UCDebugInfoEventHandler
     Public Event IOChangedFromUC As IOChangedFromUCEventHandler
     Public Event IOChangedModbusFromUC As IOChangedModbusFromUCEventHandler
-    Public Event DDSErrorFromUC As DDSErrorFromUCEventHandler
+    Public Event DDSErrorFromUC As WELDAVIKErrorFromUCEventHandler
 
     'Raised when a Modbus Network Reflex object has been returned
     Public Event NetworkReflexFromUC As NetworkReflexFromUCEventHandler

@@ -121,7 +121,7 @@ error_handler:
     End Sub
 
     Public Sub MarkCtlInError(ByVal key As String)
-        Dim Loop_Renamed As classModBusCmd
+        Dim Loop_Renamed As ClassLoopData
         On Error GoTo error_handler
 
         Loop_Renamed = cl.loopData(key)
@@ -638,7 +638,7 @@ error_handler:
 
         DebugString("Try to reconnect to TCP Port:" & IP_Addr & vbCrLf, DebugLevelType.Functional)
 
-        idConn = ModuleModBus.new2ConnectWELDAVIK2(ModuleModBus.inet_addr(IP_Addr), _
+        idConn = ModuleModBus.new2ConnectDDS2(ModuleModBus.inet_addr(IP_Addr), _
                                        IP_Port, _
                                        Timeout, _
                                        0, _
