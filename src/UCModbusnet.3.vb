@@ -355,8 +355,9 @@ error_handler:
         On Error GoTo error_handler
 
         DebugString("*** StartListen::ShouldListen=True ***" & vbCrLf, DebugLevelType.Functional)
-        ' This only sets the flag. Event mode in the DLL is started by StartListenDLL.
+        ' This only sets the flag and wakes ToSend, whose StartListenDLL starts event mode in the DLL.
         ShouldListen = True
+        ConditionalToSend()
 
 
         Exit Function
