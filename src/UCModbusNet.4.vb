@@ -141,6 +141,8 @@ ehgetNextWriteBuff:
         DebugString("UserControl_Initialize" & vbCrLf, DebugLevelType.Functional)
         lastQueryType = QueryTypes.QueryNone
         IdConnect = 0
+        ' The loop collection is 1-based: polling before any Connect starts at its first entry.
+        currentIndex = 1
         HasHook = False 'pas encore hooké
         myLocalPath = localFolder
         myBaudRate = 0
