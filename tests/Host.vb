@@ -46,12 +46,14 @@ Public Class Host
     ''' timeout.
     ''' </summary>
     Public Function WaitFor(ByVal start As String, Optional ByVal seconds As Double = 10) As String
-        Dim found As String = Nothing
-        WaitUntil(Function()
-                      found = Events().FirstOrDefault(Function(e) e.StartsWith(start))
-                      Return found IsNot Nothing
-                  End Function, seconds, "no event " & start & " in: " & String.Join(", ", Events()))
-        Return found
+        Dim deadline As Date = Now.AddSeconds(seconds)
+        Do
+            Dim found As String = Events().FirstOrDefault(Function(e) e.StartsWith(start))
+            If found IsNot Nothing Then Return found
+            Assert.True(Now < deadline, "no event " & start & " in: " & String.Join(", ", Events()))
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
     End Function
 
     Public Shared Sub WaitUntil(ByVal condition As Func(Of Boolean), ByVal seconds As Double, ByVal message As String)
@@ -99,6 +101,21 @@ Public Class Host
     Private Sub OnDDSErrorFromUC(errornum As String, Description As String, location As String) Handles Uc.DDSErrorFromUC
         Record("DDSErrorFromUC", errornum, Description, location)
     End Sub
+    Private Sub OnDC(st As String) Handles Uc.dc
+        Record("dc", st)
+    End Sub
+    Private Sub OnDebugSent(st As String) Handles Uc.DebugSent
+        Record("DebugSent", st)
+    End Sub
+    Private Sub OnUCDebugInfo(info As String, ControllerID As Integer) Handles Uc.UCDebugInfo
+        Record("UCDebugInfo", info, ControllerID)
+    End Sub
+    Private Sub OnAnError(Err As ErrorTrt) Handles Uc.AnError
+        Record("AnError", Err.Number, Err.Description, Err.Context)
+    End Sub
+    Private Sub OnPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Handles Uc.PropertyChanged
+        Record("PropertyChanged", e.PropertyName)
+    End Sub
     Private Sub Onerrortrt(ErrorNumber As String, ErrDescription As String, location As String) Handles Uc.errortrt
         Record("errortrt", ErrorNumber, ErrDescription, location)
     End Sub
@@ -141,7 +158,7 @@ Public Class Controllers
 End Class
 
 ''' <summary>
-''' What the process writes on its standard error (the driver's trace) while an action runs.
+''' The driver's trace, read from what the process writes on its standard error.
 ''' </summary>
 Public Module StandardError
     Private Declare Function dup Lib "libc.so.6" (ByVal fd As Integer) As Integer
@@ -149,7 +166,10 @@ Public Module StandardError
     Private Declare Function creat Lib "libc.so.6" (ByVal path As String, ByVal mode As Integer) As Integer
     Private Declare Function close Lib "libc.so.6" (ByVal fd As Integer) As Integer
 
-    Public Function Capture(ByVal action As Action) As String
+    ''' <summary>
+    ''' The driver's trace lines of the calls made while the action runs.
+    ''' </summary>
+    Public Function Trace(ByVal action As Action) As String()
         Dim file As String = IO.Path.GetTempFileName()
         Dim saved As Integer = dup(2)
         Dim fd As Integer = creat(file, &O644)
@@ -161,6 +181,6 @@ Public Module StandardError
             dup2(saved, 2)
             close(saved)
         End Try
-        Return IO.File.ReadAllText(file)
+        Return IO.File.ReadAllLines(file).Where(Function(l) l.StartsWith("modbusm: ")).Select(Function(l) l.Substring(9)).ToArray()
     End Function
 End Module

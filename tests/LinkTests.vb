@@ -28,11 +28,13 @@ Public Class LinkTests
     End Sub
 
     <Fact>
-    Public Sub ALinkThatCannotOpenRaises263ForEachLoopThenConnects()
+    Public Sub ALinkThatCannotOpenRaises263ForEachLoopThenResetsTheServerAndConnects()
         Using host As New Host(Sub(uc)
                                    uc.woPing = False
                                    uc.WaitNextPing = 1
+                                   uc.ResetTibbo = True
                                End Sub)
+            IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "udp_conf.exe"), host.Folder & "udp_conf.exe")
             Dim data() As Short = {0}
             host.Uc.AddLoop("K1", 1, 3, 10, 1, data)
             host.Uc.AddLoop("IO5", 1, 3, 10, 1, data)
@@ -43,6 +45,7 @@ Public Class LinkTests
                 controllers.Send("set 1 10 3")
                 host.WaitFor("TPLChanged|K1|3")
             End Using
+            Assert.Contains("/ip:127.0.0.1 /cd:_LR /ex", IO.File.ReadAllLines(host.Folder & "udp_conf.log"))
         End Using
     End Sub
 
@@ -62,8 +65,8 @@ Public Class LinkTests
             host.Uc.AddLoop("R1", 1, 3, 10, 1, data)
             host.WaitFor("TPLChanged|R1|")
             host.Uc.DebugLevel = UCModbusNet.DebugLevelType.Functional
-            Dim trace As String = StandardError.Capture(Sub() Assert.Equal(0, host.Uc.SetSerialCfg(19200, 2, 8, 1, True)))
-            Assert.Contains("modbusm: setSerialCfg 1: 19200 E 8 1", trace)
+            Dim trace() As String = StandardError.Trace(Sub() Assert.Equal(0, host.Uc.SetSerialCfg(19200, 2, 8, 1, True)))
+            Assert.Contains("setSerialCfg 1: 19200 E 8 1", trace)
         End Using
     End Sub
 
@@ -75,8 +78,8 @@ Public Class LinkTests
             host.Uc.AddLoop("K1", 1, 3, 10, 1, data)
             host.WaitFor("TPLChanged|K1|")
             host.Uc.DebugLevel = UCModbusNet.DebugLevelType.Functional
-            Dim trace As String = StandardError.Capture(Sub() host.Uc.SetPasswordInDLL(1, &H12345678))
-            Assert.Contains("modbusm: setPassword 1: 12 34 56 78 activated 1", trace)
+            Dim trace() As String = StandardError.Trace(Sub() host.Uc.SetPasswordInDLL(1, &H12345678))
+            Assert.Contains("setPassword 1: 12 34 56 78 activated 1", trace)
         End Using
     End Sub
 End Class
