@@ -355,7 +355,7 @@ error_handler:
         On Error GoTo error_handler
 
         DebugString("*** StartListen::ShouldListen=True ***" & vbCrLf, DebugLevelType.Functional)
-        ' This only sets the flag and wakes ToSend, whose StartListenDLL starts event mode in the DLL.
+        ' This sets the flag and wakes ToSend, whose StartListenDLL starts event mode in the DLL.
         ShouldListen = True
         ConditionalToSend()
 
