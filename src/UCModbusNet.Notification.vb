@@ -1,5 +1,3 @@
-Imports System.Threading
-
 Partial Public Class UCModbusNet
     Inherits System.Windows.Forms.UserControl
 
