@@ -42,7 +42,7 @@ typedef void (*Callback)(void);
 typedef struct { ModbusMsg msg; int n; uint16_t data[MAX_WORDS]; } Frame;
 
 typedef struct {
-    int used, busy, has_answer, listening, timeout_ms;
+    int used, closing, busy, has_answer, listening, timeout_ms;
     modbus_t *ctx;
     char path[256];         /* the device of a serial link, "" for TCP */
     Callback callback;
@@ -54,8 +54,10 @@ typedef struct {
     pthread_mutex_t lock;
 } Connection;
 
+/* The control calls from several threads (a timer may close a link while a reconnect closes it
+ * too): slots are taken and given back under this lock, and a closing link takes no request. */
+static pthread_mutex_t table = PTHREAD_MUTEX_INITIALIZER;
 static Connection connections[MAX_CONNECTIONS + 1];
-int StopEventMode(int id);
 static int debug_level;
 static char call_state[64] = "Idle";
 
@@ -65,20 +67,23 @@ static void trace(const char *fmt, ...)
     va_list ap;
     if (debug_level <= 0) return;
     va_start(ap, fmt);
+    flockfile(stderr);   /* one whole line, whatever other threads write */
     fprintf(stderr, "modbusm: ");
     vfprintf(stderr, fmt, ap);
     fprintf(stderr, "\n");
+    funlockfile(stderr);
     va_end(ap);
 }
 
 static Connection *get(int id)
 {
-    if (id < 1 || id > MAX_CONNECTIONS || !connections[id].used) return NULL;
+    if (id < 1 || id > MAX_CONNECTIONS || !connections[id].used || connections[id].closing) return NULL;
     return &connections[id];
 }
 
 static int add_connection(modbus_t *ctx, int timeout_ms, const char *path)
 {
+    pthread_mutex_lock(&table);
     for (int id = 1; id <= MAX_CONNECTIONS; id++) {
         Connection *c = &connections[id];
         if (c->used) continue;
@@ -88,8 +93,10 @@ static int add_connection(modbus_t *ctx, int timeout_ms, const char *path)
         c->ctx = ctx;
         c->timeout_ms = timeout_ms > 0 ? timeout_ms : 1000;
         snprintf(c->path, sizeof c->path, "%s", path);
+        pthread_mutex_unlock(&table);
         return id;
     }
+    pthread_mutex_unlock(&table);
     modbus_close(ctx);
     modbus_free(ctx);
     return -1;
@@ -139,16 +146,27 @@ int ConnectDDS(uint32_t ip, int port, int timeout, SerialConfig *cfg, int protoc
     return ctx ? add_connection(ctx, timeout, path) : -1;
 }
 
+static void stop_events(Connection *c);
+
 int16_t CloseConnection(int id)
 {
+    pthread_mutex_lock(&table);
     Connection *c = get(id);
+    if (c) {
+        pthread_mutex_lock(&c->lock);
+        c->closing = 1;
+        pthread_mutex_unlock(&c->lock);
+    }
+    pthread_mutex_unlock(&table);
     if (!c) return 0;
-    StopEventMode(id);
+    stop_events(c);
     while (c->busy) usleep(1000);
     trace("CloseConnection %d", id);
     modbus_close(c->ctx);
     modbus_free(c->ctx);
+    pthread_mutex_lock(&table);
     c->used = 0;
+    pthread_mutex_unlock(&table);
     return 0;
 }
 
@@ -166,13 +184,20 @@ int16_t setSerialCfg(int id, SerialConfig *cfg)
     trace("setSerialCfg %d: %d %c %d %d", id, cfg->dwBaudRate, parity_letter(cfg->bParity), cfg->bDataBits, cfg->bStopBits);
     if (!c) return NOT_CONNECTED;
     if (!c->path[0]) return 0;   /* not a serial link */
+    pthread_mutex_lock(&c->lock);
+    int free_link = !c->busy && !c->listening && !c->closing;
+    if (free_link) c->busy = 1;
+    pthread_mutex_unlock(&c->lock);
+    if (!free_link) return BUSY;
     /* libmodbus keeps the serial settings it was created with: reopen the device with the new ones */
     modbus_t *ctx = open_rtu(c->path, cfg->dwBaudRate, parity_letter(cfg->bParity), cfg->bDataBits, cfg->bStopBits);
-    if (!ctx) return 1;
-    modbus_close(c->ctx);
-    modbus_free(c->ctx);
-    c->ctx = ctx;
-    return 0;
+    if (ctx) {
+        modbus_close(c->ctx);
+        modbus_free(c->ctx);
+        c->ctx = ctx;
+    }
+    c->busy = 0;
+    return ctx ? 0 : 1;
 }
 
 int setPassword(int id, PasswordParams *pwd)
@@ -187,13 +212,14 @@ void SetCallback(int id, Callback callback)
     if (c) c->callback = callback;
 }
 
-static void notify(Connection *c) { if (c->callback) c->callback(); }
+static void notify(Callback callback) { if (callback) callback(); }
 
 static void *run_request(void *arg)
 {
     Connection *c = arg;
-    ModbusMsg *m = &c->request.msg;
-    int rc;
+    ModbusMsg *m = &c->request.msg, msg;
+    int rc, result, n;
+    Callback callback;
     modbus_set_slave(c->ctx, m->SlaveId);
     modbus_set_response_timeout(c->ctx, c->timeout_ms / 1000, (c->timeout_ms % 1000) * 1000);
     switch (m->CmdId) {
@@ -207,10 +233,12 @@ static void *run_request(void *arg)
     c->request.n = rc == -1 ? 0 : m->CmdId == 16 ? 0 : rc;
     if (rc == -1) modbus_flush(c->ctx);
     c->has_answer = 1;
+    /* once busy is cleared the slot may be closed and taken again: keep what is still needed */
+    msg = *m; result = c->result; n = c->request.n; callback = c->callback;
     c->busy = 0;
     pthread_mutex_unlock(&c->lock);
-    trace("answer slave %d function %d address %d: result %d, %d words", m->SlaveId, m->CmdId, m->Address, c->result, c->request.n);
-    notify(c);
+    trace("answer slave %d function %d address %d: result %d, %d words", msg.SlaveId, msg.CmdId, msg.Address, result, n);
+    notify(callback);
     return NULL;
 }
 
@@ -220,7 +248,7 @@ static int start_request(int id, const ModbusMsg *msg, const int16_t *data)
     pthread_t t;
     if (!c) return NOT_CONNECTED;
     pthread_mutex_lock(&c->lock);
-    if (c->busy || c->listening) { pthread_mutex_unlock(&c->lock); return BUSY; }
+    if (c->busy || c->listening || c->closing) { pthread_mutex_unlock(&c->lock); return BUSY; }
     c->busy = 1;
     c->has_answer = 0;
     c->request.msg = *msg;
@@ -297,7 +325,7 @@ static void *read_events(void *arg)
 {
     Connection *c = arg;
     int fd = modbus_get_socket(c->ctx), tcp = !c->path[0];
-    uint8_t buf[7 + 2 * MAX_WORDS + 2];
+    uint8_t buf[6 + 7 + 2 * MAX_WORDS + 2];
     while (c->listening) {
         int header = tcp ? 6 : 0, rc;
         rc = read_bytes(fd, buf, 1, 100);
@@ -311,8 +339,9 @@ static void *read_events(void *arg)
         trace("event slave %d function %d address %d, %d words", f.msg.SlaveId, f.msg.CmdId, f.msg.Address, count);
         pthread_mutex_lock(&c->lock);
         if (c->event_count < MAX_EVENTS) c->events[c->event_count++] = f;
+        Callback callback = c->callback;
         pthread_mutex_unlock(&c->lock);
-        notify(c);
+        notify(callback);
     }
     return NULL;
 }
@@ -322,32 +351,44 @@ int StartEventMode(int id)
     Connection *c = get(id);
     if (!c) return NOT_CONNECTED;
     pthread_mutex_lock(&c->lock);
-    int start = !c->listening && !c->busy, pending = c->event_count;
-    if (start) { c->listening = 1; c->has_answer = 0; }
+    int start = !c->listening && !c->busy && !c->closing, pending = c->event_count;
+    if (start) {
+        c->listening = 1;
+        c->has_answer = 0;
+        pthread_create(&c->reader, NULL, read_events, c);
+    }
     pthread_mutex_unlock(&c->lock);
     if (!start) {
         if (!c->listening) return BUSY;
     } else {
         trace("StartEventMode %d", id);
-        pthread_create(&c->reader, NULL, read_events, c);
     }
-    if (pending) notify(c);
+    if (pending) notify(c->callback);
     return 0;
+}
+
+/* Only the caller that ends the listening joins its reader. */
+static void stop_events(Connection *c)
+{
+    pthread_mutex_lock(&c->lock);
+    int stop = c->listening;
+    c->listening = 0;
+    pthread_mutex_unlock(&c->lock);
+    if (!stop) return;
+    trace("StopEventMode %d", (int)(c - connections));
+    pthread_join(c->reader, NULL);
+    pthread_mutex_lock(&c->lock);
+    c->has_answer = 0;
+    c->event_count = 0;
+    pthread_mutex_unlock(&c->lock);
+    notify(c->callback);
 }
 
 int StopEventMode(int id)
 {
     Connection *c = get(id);
     if (!c) return NOT_CONNECTED;
-    if (!c->listening) return 0;
-    trace("StopEventMode %d", id);
-    c->listening = 0;
-    pthread_join(c->reader, NULL);
-    pthread_mutex_lock(&c->lock);
-    c->has_answer = 0;
-    c->event_count = 0;
-    pthread_mutex_unlock(&c->lock);
-    notify(c);
+    stop_events(c);
     return 0;
 }
 
