@@ -217,8 +217,8 @@ static void notify(Callback callback) { if (callback) callback(); }
 static void *run_request(void *arg)
 {
     Connection *c = arg;
-    ModbusMsg *m = &c->request.msg, msg;
-    int rc, result, n;
+    ModbusMsg *m = &c->request.msg;
+    int rc;
     Callback callback;
     modbus_set_slave(c->ctx, m->SlaveId);
     modbus_set_response_timeout(c->ctx, c->timeout_ms / 1000, (c->timeout_ms % 1000) * 1000);
@@ -233,11 +233,11 @@ static void *run_request(void *arg)
     c->request.n = rc == -1 ? 0 : m->CmdId == 16 ? 0 : rc;
     if (rc == -1) modbus_flush(c->ctx);
     c->has_answer = 1;
-    /* once busy is cleared the slot may be closed and taken again: keep what is still needed */
-    msg = *m; result = c->result; n = c->request.n; callback = c->callback;
+    trace("answer slave %d function %d address %d: result %d, %d words", m->SlaveId, m->CmdId, m->Address, c->result, c->request.n);
+    /* once busy is cleared the slot may be closed and taken again */
+    callback = c->callback;
     c->busy = 0;
     pthread_mutex_unlock(&c->lock);
-    trace("answer slave %d function %d address %d: result %d, %d words", msg.SlaveId, msg.CmdId, msg.Address, result, n);
     notify(callback);
     return NULL;
 }
@@ -358,11 +358,8 @@ int StartEventMode(int id)
         pthread_create(&c->reader, NULL, read_events, c);
     }
     pthread_mutex_unlock(&c->lock);
-    if (!start) {
-        if (!c->listening) return BUSY;
-    } else {
-        trace("StartEventMode %d", id);
-    }
+    if (!start && !c->listening) return BUSY;
+    if (start) trace("StartEventMode %d", id);
     if (pending) notify(c->callback);
     return 0;
 }
