@@ -17,8 +17,9 @@ Public Class LinkTests
         Environment.SetEnvironmentVariable("MODBUSM_MODEMS", "Modem1;Modem2")
         Environment.SetEnvironmentVariable("MODBUSM_DIAL", "127.0.0.1:" & Controllers.Port)
         Using controllers As New Controllers("1"), host As New Host()
+            IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Msg.exe"), host.Folder & "Msg.exe")
             Assert.False(host.Uc.ConnectModem("Other", "123", 500, 0))
-            host.WaitFor("errortrt|")
+            Host.WaitUntil(Function() IO.File.Exists(host.Folder & "Msg.log") AndAlso IO.File.ReadAllText(host.Folder & "Msg.log").Contains("No Such Modem Installed"), 10, "Msg.exe told nothing")
             Assert.True(host.Uc.ConnectModem("Modem2", "123", 500, 0))
             controllers.Send("set 1 10 6")
             Dim data() As Short = {0}

@@ -1,8 +1,9 @@
-' Stand-in for udp_conf.exe, the configuration tool of the serial-to-Ethernet servers: it only
-' appends its command line to udp_conf.log beside it.
+' Stand-in for udp_conf.exe, the configuration tool of the serial-to-Ethernet servers, and (copied
+' as Msg.exe) for the message tool that ConnectModem starts: it only appends its command line to a
+' log beside it named after its own file (udp_conf.log, Msg.log).
 Module Program
     Sub Main()
-        Dim folder As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
-        IO.File.AppendAllText(IO.Path.Combine(folder, "udp_conf.log"), Microsoft.VisualBasic.Command() & Environment.NewLine)
+        Dim file As String = Reflection.Assembly.GetExecutingAssembly().Location
+        IO.File.AppendAllText(IO.Path.ChangeExtension(file, ".log"), Microsoft.VisualBasic.Command() & Environment.NewLine)
     End Sub
 End Module
