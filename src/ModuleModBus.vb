@@ -115,7 +115,7 @@ Public Module ModuleModBus
 
 	Declare Function HookRspNotification Lib "modbusm.dll" Alias "_HookRspNotification@16" (ByVal IdConnect As Integer, ByVal hWnd As Integer, ByVal NotifyMsg As Integer, ByVal lEvent As Integer) As Integer
 
-	Declare Function HookCallback Lib "modbusm.dll" Alias "_HookCallback@1" (ByVal IdConnect As Integer) As Integer
+	Declare Function HookCallback Lib "modbusm.dll" Alias "_HookCallback@4" (ByVal IdConnect As Integer) As Integer
 	Declare Function CloseConnection Lib "modbusm.dll" Alias "_CloseConnection@4" (ByVal IdConnect As Integer) As Short
 
 	Declare Function new2ConnectDDS Lib "modbusm.dll" Alias "_ConnectDDS@24" (ByVal SvrIPaddr As Integer, ByVal PortNo As Integer, ByVal Timeout As Integer, ByRef pCfg As SerialConfig, ByVal DDSProtocol As Integer, ByRef Password As PasswordParams) As Integer
@@ -145,7 +145,7 @@ Public Module ModuleModBus
 	''' As with GetCallState, buf must be pre-sized to buflen.
 	''' </summary>
 	Declare Function GetLineDeviceName Lib "modbusm.dll" Alias "_GetLineDeviceName@12" (ByVal dwDeviceID As Short, ByVal buf As String, ByVal buflen As Integer) As Integer
-	Public Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As IntPtr, ByVal hWnd As IntPtr, ByVal Msg As Long, ByVal wParam As Integer, ByVal lParam As Integer) As IntPtr
+	Public Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As IntPtr, ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As IntPtr
 	''' <summary>
 	''' The delegate must stay referenced for as long as the window uses it, or the garbage
 	''' collector may free it.
