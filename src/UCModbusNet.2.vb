@@ -322,7 +322,6 @@ nextControllerOnLoop:
         ToSendNumber = ToSendNumber - 1
         DebugString("ToSend thread ID " & ToSendThreadID & " has ended" & vbCrLf, DebugLevelType.Functional)
         ToSendMutex = Nothing
-        ex = New Exception
         Me.CompletionMethod(ex, TaskCanceled(ToSendasyncOp.UserSuppliedState), ToSendasyncOp, onToSendCompletedDelegate)
         Exit Sub
 
@@ -331,7 +330,7 @@ ToSendError:
         RaiseEventAsync(New errortrtClass(Err.Number, Err.Description, "UCModbusNet ToSend" & " - m_NetID " & m_NetID), ToSendasyncOp)
 
         ' After reporting, resume at the idle step so a failing pass does not end the thread.
-        GoTo nextControllerOnLoop
+        Resume nextControllerOnLoop
 
     End Sub
 
@@ -391,7 +390,7 @@ EllapsedError:
     Private Sub ToSendReconnect()
         On Error GoTo ToSendReconnectErr
 
-        Dim differedchgt As Short
+        Dim differedchgt As Integer
         Dim skipReconnect As Boolean
         skipReconnect = False
         If options.woReconnect = False Then
@@ -405,7 +404,7 @@ EllapsedError:
                 ' LastErrorDate. Once FirstErrorDate is set it is WaitNextPing. differedchgt only
                 ' feeds the log line.
                 If Math.Abs(DateDiff("s", Now, LastErrorDate, FirstDayOfWeek.Sunday)) < options.WaitFirstPing Then
-                    differedchgt = CShort((options.WaitFirstPing - Math.Abs(DateDiff("s", LastErrorDate, Now, FirstDayOfWeek.Sunday))) * 1000)
+                    differedchgt = CInt((options.WaitFirstPing - Math.Abs(DateDiff("s", LastErrorDate, Now, FirstDayOfWeek.Sunday))) * 1000)
                     DebugString("Haven't yet WaitFirstPing (  " & options.WaitFirstPing & ") " & vbCrLf & " Reached Waiting for ( " & CStr(differedchgt) & ") for next ToSend " & vbCrLf, DebugLevelType.Detailed)
                     TryingToConnect = False
                     skipReconnect = True
@@ -418,7 +417,7 @@ EllapsedError:
                 ' The wait between later attempts therefore shifts by up to one second.
                 margin = CInt(1 - 2 * Rnd())
                 If Math.Abs(DateDiff("s", Now, LastErrorDate, FirstDayOfWeek.Sunday)) < options.WaitNextPing + margin Then
-                    differedchgt = CShort((options.WaitNextPing - Math.Abs(DateDiff("s", Now, LastErrorDate, FirstDayOfWeek.Sunday))) * 1000)
+                    differedchgt = CInt((options.WaitNextPing - Math.Abs(DateDiff("s", Now, LastErrorDate, FirstDayOfWeek.Sunday))) * 1000)
                     DebugString("Haven't yet reached WaitPing (  " & options.WaitNextPing & ") " & vbCrLf & " Reached Waiting for ( " & CStr(differedchgt) & ") for next ToSend , margin: " & margin & vbCrLf, DebugLevelType.Detailed)
                     TryingToConnect = False
                     skipReconnect = True

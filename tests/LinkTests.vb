@@ -51,6 +51,17 @@ Public Class LinkTests
     End Sub
 
     <Fact>
+    Public Sub AWaitNextPingOverHalfAMinuteWaitsWithoutAnError()
+        Using host As New Host(Sub(uc) uc.WaitNextPing = 60)
+            Dim data() As Short = {0}
+            host.Uc.AddLoop("K1", 1, 3, 10, 1, data)
+            host.Uc.ConnectTCP("127.0.0.1", Controllers.Port, 500, 0)
+            Host.WaitUntil(Function() host.Events().Where(Function(e) e.StartsWith("TPLLoopPosition|K1|")).Count() >= 5, 10, "K1 is not polled")
+            Assert.DoesNotContain(host.Events(), Function(e) e.StartsWith("AnError") Or e.StartsWith("errortrt"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SetSerialCfgStartsUdpConfOverTcpAndReachesTheDriverOnASerialLink()
         Using controllers As New Controllers("1"), host As New Host()
             IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "udp_conf.exe"), host.Folder & "udp_conf.exe")
