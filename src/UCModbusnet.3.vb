@@ -326,8 +326,8 @@ error_handler:
         PreparePasswordStruct.Activated = Activated
         ' Splits the password into four bytes from its hex text, lowest pair into Byte4. For
         ' example, &H12345678 gives "78" to Byte4, "56" to Byte3, "34" to Byte2 and "12" to Byte1.
-        ' A negative Integer gives eight hex digits, so all four pairs are present.
-        tempStr = CStr(Hex(lPassword))
+        ' The hex text is padded to eight digits, so all four pairs are present.
+        tempStr = COM.Zero(CStr(Hex(lPassword)), 8)
         PreparePasswordStruct.Byte4 = Hex2Dec(Strings.Right(tempStr, 2))
         If Len(tempStr) > 2 Then
             tempStr = Strings.Left(tempStr, Len(tempStr) - 2)

@@ -90,8 +90,12 @@ Public Class LinkTests
             host.Uc.AddLoop("K1", 1, 3, 10, 1, data)
             host.WaitFor("TPLChanged|K1|")
             host.Uc.DebugLevel = UCModbusNet.DebugLevelType.Functional
-            Dim trace() As String = StandardError.Trace(Sub() host.Uc.SetPasswordInDLL(1, &H12345678))
+            Dim trace() As String = StandardError.Trace(Sub()
+                                                            host.Uc.SetPasswordInDLL(1, &H12345678)
+                                                            host.Uc.SetPasswordInDLL(0, 5)
+                                                        End Sub)
             Assert.Contains("setPassword 1: 12 34 56 78 activated 1", trace)
+            Assert.Contains("setPassword 1: 00 00 00 05 activated 0", trace)
         End Using
     End Sub
 End Class
