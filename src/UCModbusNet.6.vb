@@ -205,8 +205,8 @@ Partial Public Class UCModbusNet
 
                         For Base2 = 0 To 7
                             ' Each value joins two elements as high*256+low, e.g. &H01 and &H2C
-                            ' give 300.
-                            TplNewValues(Base2) = UnSign(data(i + (2 * Base2)) * &H100 + data(i + (2 * Base2) + 1))
+                            ' give 300. Elements past the block's ValLen count as 0.
+                            TplNewValues(Base2) = UnSign(If(2 * Base2 < ValLen, data(i + (2 * Base2)), 0) * &H100 + If(2 * Base2 + 1 < ValLen, data(i + (2 * Base2) + 1), 0))
                         Next Base2
                         ' Next adds one more, so the following block starts exactly ValLen
                         ' elements after this one.
@@ -225,7 +225,7 @@ Partial Public Class UCModbusNet
                         ' 10 elements.
                         ValLen = 6 + UnSign(data(i + 5))
                         For Base2 = 0 To 8
-                            TplNewValues(Base2) = UnSign(data(i + (2 * Base2)) * &H100 + data(i + (2 * Base2) + 1))
+                            TplNewValues(Base2) = UnSign(If(2 * Base2 < ValLen, data(i + (2 * Base2)), 0) * &H100 + If(2 * Base2 + 1 < ValLen, data(i + (2 * Base2) + 1), 0))
                         Next Base2
                         i = i + ValLen - 1
                         TPLChangedAnalyse_uc(key, TplNewValues, formatTPL, xmlFile)
@@ -236,13 +236,14 @@ Partial Public Class UCModbusNet
         Exit Sub
 
 TPLChanged_Error:
-        ' Resume Next lets the hex dump skip missing elements, so a short array still gets
-        ' reported.
+        ' The error is kept first, as On Error clears it. Resume Next lets the hex dump skip
+        ' missing elements, so a short array still gets reported.
+        Dim ErrNumber As Integer = Err.Number, ErrDescription As String = Err.Description
         On Error Resume Next
         sDataHex = IIfNull(COM.Zero(Hex(data(0)), 4)) & " " & IIfNull(COM.Zero(Hex(data(1)), 4)) & " " & IIfNull(COM.Zero(Hex(data(2)), 4)) & " " & IIfNull(COM.Zero(Hex(data(3)), 4)) & " " & IIfNull(COM.Zero(Hex(data(4)), 4)) & " " & IIfNull(COM.Zero(Hex(data(5)), 4)) & " " & IIfNull(COM.Zero(Hex(data(6)), 4)) & " " & IIfNull(COM.Zero(Hex(data(7)), 4))
-        AddEventToCollection(ClassEventToRaise.RaiseTypes.DDSErrorFromUC, 0, "", 0, Err.Number, Err.Description, "DDSCOM TPLChanged   " & sDataHex, "", Nothing)
+        AddEventToCollection(ClassEventToRaise.RaiseTypes.DDSErrorFromUC, 0, "", 0, ErrNumber, ErrDescription, "DDSCOM TPLChanged   " & sDataHex, "", Nothing)
         If isDBCom4 Then
-            RaiseDebugInfoEvent(Now & " UC.TPLChanged Error " & Err.Description & sDataHex, NetID)
+            RaiseDebugInfoEvent(Now & " UC.TPLChanged Error " & ErrDescription & sDataHex, NetID)
         End If
 
     End Sub

@@ -423,9 +423,11 @@ OnError:
         Exit Sub
 ' Runtime errors are reported with Err.Number and never pause polling.
 OnError2:
+        ' The error is kept first, as On Error clears it.
+        Dim ErrNumber As Integer = Err.Number, ErrDescription As String = Err.Description
         On Error Resume Next
         tempstr = IIfNull(COM.Zero(Hex(data(0)), 4)) & " " & IIfNull(COM.Zero(Hex(data(1)), 4)) & " " & IIfNull(COM.Zero(Hex(data(2)), 4)) & " " & IIfNull(COM.Zero(Hex(data(3)), 4)) & " " & IIfNull(COM.Zero(Hex(data(4)), 4)) & " " & IIfNull(COM.Zero(Hex(data(5)), 4)) & " " & IIfNull(COM.Zero(Hex(data(6)), 4)) & " " & IIfNull(COM.Zero(Hex(data(7)), 4))
-        AddEventToCollection(ClassEventToRaise.RaiseTypes.DDSErrorFromUC, 0, "", 0, Str(Err.Number), Err.Description, ("DDSCOM TPLChangedAnalyse   " & key & " - " & tempstr), "", Nothing)
-        If isDBCom4 Then Me.RaiseDebugInfoEvent(Now & " UC.TPLChangedAnalyse Error " & Err.Description & " " & key & " - " & tempstr, NetID)
+        AddEventToCollection(ClassEventToRaise.RaiseTypes.DDSErrorFromUC, 0, "", 0, Str(ErrNumber), ErrDescription, ("DDSCOM TPLChangedAnalyse   " & key & " - " & tempstr), "", Nothing)
+        If isDBCom4 Then Me.RaiseDebugInfoEvent(Now & " UC.TPLChangedAnalyse Error " & ErrDescription & " " & key & " - " & tempstr, NetID)
     End Sub
 End Class
