@@ -696,11 +696,11 @@ Partial Public Class UCModbusNet
             Case SimpleEventClass.EventType.TPLChanged
                 ' TPLChanged handlers run while holding TPLChangedObject, so raises from different
                 ' threads never overlap. TPLChangedObject must not be Nothing here, or
-                ' Monitor.Enter throws. A handler must not wait on another thread that is itself
+                ' SyncLock throws. A handler must not wait on another thread that is itself
                 ' raising TPLChanged, because that thread blocks on this lock.
-                Monitor.Enter(TPLChangedObject)
-                RaiseEvent TPLChanged(anEvent.m_event.RaiseKey, anEvent.m_event.data)
-                Monitor.Exit(TPLChangedObject)
+                SyncLock TPLChangedObject
+                    RaiseEvent TPLChanged(anEvent.m_event.RaiseKey, anEvent.m_event.data)
+                End SyncLock
         End Select
         DebugString("TPLGenericEvent:: exited" & vbCrLf, DebugLevelType.Functional)
     End Sub

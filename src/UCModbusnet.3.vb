@@ -609,7 +609,7 @@ error_handler:
 
         If m_woPing = False Then
 
-            pingClient = New Ping
+            If pingClient Is Nothing Then pingClient = New Ping
 
             DebugString(" myConnectTCP:Pinging  " & IP_Addr & " timeout: " & CStr(options.PingTimeout) & vbCrLf, DebugLevelType.Functional)
 
