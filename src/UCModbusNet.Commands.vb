@@ -452,7 +452,7 @@ error_handler:
         End If
         StopListenDLL = ModuleModBus.StopEventMode(IdConnect)
         isListening = False
-        lastQueryType = 0
+        lastQueryType = QueryTypes.QueryNone
 
         Exit Function
         '*****************************************************************************

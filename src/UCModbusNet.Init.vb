@@ -197,7 +197,7 @@ Public Sub InitializeVariables() Implements _UCModbusNet.InitializeVariables
     MaxPollingMsgCounter = 1  'Initialize to default value =1
     options.WaitNextPing = DefaultWaitNextPing
     options.PingTimeout = DefaultPingTimeout
-    options.WaitFirstPing = 5
+    options.WaitFirstPing = defaultWaitFirstPing
     m_woPing = False
 End Sub
     ' ---------------------------------------------------------------------------

@@ -450,7 +450,7 @@ EllapsedError:
                     For i = 1 To cl.Count
                         If Not (Strings.Left(cl.Item(i).Key, 2) = "IO") And Not cl.loopData(cl.Item(i).Key).isErrorRaised() Then
                             cl.loopData(cl.Item(i).Key).ErrorRaised()
-                            AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLErrorLoop, 263, cl.Item(i).Key)
+                            AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLErrorLoop, NotConnectedResult, cl.Item(i).Key)
                         End If
 
                     Next
@@ -462,12 +462,12 @@ EllapsedError:
                 ' IdConnect 0 counts as a failed connect: ErrorState moves from 0 to 1, and a
                 ' higher state is kept. Any other value clears both the error state and the count.
                 If IdConnect = 0 Then
-                    If ErrorState = 0 Then
-                        ErrorState = 1
+                    If ErrorState = stNone Then
+                        ErrorState = stLow
                     End If
                 Else
 
-                    ErrorState = 0
+                    ErrorState = stNone
                     ErrorCount = 0
                 End If
             End If

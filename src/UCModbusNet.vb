@@ -327,7 +327,7 @@ Partial Public Class UCModbusNet
     ''' </summary>
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         Select Case m.Msg
-            Case 1025
+            Case MODBUSDLL_RESPONSE_MSG
                 Dim threadId As Integer = Thread.CurrentThread.ManagedThreadId
                 DebugString("WndProc ThreadID is " & threadId & vbCrLf, DebugLevelType.Detailed)
                 NotificationMutex.Set()
