@@ -143,7 +143,7 @@ Partial Public Class UCModbusNet
                         ' The meaning of bt depends on TransactionCode. For 28 and 29 it is stored
                         ' nowhere when access is granted.
                         If .AccessGranted Then
-                            If ((.TransactionCode = DefaultWaitNextPing) Or (.TransactionCode = 21)) Then
+                            If ((.TransactionCode = 20) Or (.TransactionCode = 21)) Then
                                 .EventWeeklyProgramNumber = bt
                             ElseIf ((.TransactionCode = 22) Or (.TransactionCode = 23)) Then
                                 .ReflexNumber = bt
@@ -157,7 +157,7 @@ Partial Public Class UCModbusNet
                         End If
 
                         '//can be set if accessdenied or acces required SpeedDistribution
-                        If (((.TransactionCode < DefaultWaitNextPing) Or (.TransactionCode > 29)) And (.TransactionCode < 100)) Then
+                        If (((.TransactionCode < 20) Or (.TransactionCode > 29)) And (.TransactionCode < 100)) Then
 
                             ' This is reached for granted requests too, so bt can land both in a
                             ' granted field and in AccessDeniedReason.

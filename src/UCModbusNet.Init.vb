@@ -55,7 +55,7 @@ Private Function myConnect() As Boolean
         ' leaves no stale ID.
         res = ModuleModBus.CloseConnection(IdConnect)
         '4.1.7.3 28.10.2008
-        Thread.Sleep(DefaultPingTimeout)
+        Thread.Sleep(500)
         IdConnect = 0
 
         sc.dwBaudRate = CInt(myBaudRate)

@@ -102,8 +102,8 @@ ehConnectModem:
         If isMODEM Then AbortTheCall(IdConnect)
         If IdConnect > 0 Then
             Deconnect = CloseConnection(IdConnect)
-            ' Only the serial link waits DefaultPingTimeout (500 ms) after closing.
-            If Not (isTCP Or isMODEM) Then Thread.Sleep(DefaultPingTimeout)
+            ' Only the serial link waits 500 ms after closing.
+            If Not (isTCP Or isMODEM) Then Thread.Sleep(500)
             ' An IdConnect of 0 marks the control as disconnected. ReadData and WriteData then
             ' simulate their transactions.
             IdConnect = 0
@@ -173,12 +173,11 @@ ehUCInitialize:
         ShouldReconnect = False
         bStopConnecting = True
         SetTimeout(-1, "StopConnecting")
-        ' This blocks the caller until TryingToConnect is cleared, polling every
-        ' DefaultWaitNextPing (20 ms). It has no time limit, so it must not be called from the
-        ' code that clears the flag.
+        ' This blocks the caller until TryingToConnect is cleared, polling every 20 ms. It has no
+        ' time limit, so it must not be called from the code that clears the flag.
         Do While TryingToConnect
             DebugString("Waiting to stop reconnection" & vbCrLf, DebugLevelType.Functional)
-            Thread.Sleep(DefaultWaitNextPing)
+            Thread.Sleep(20)
         Loop
         DebugString("StopConnecting:Exited" & vbCrLf, DebugLevelType.Functional)
     End Sub
