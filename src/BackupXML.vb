@@ -18,7 +18,7 @@ Module BackupXML
         On Error GoTo ErrorHandler
         Dim xmlFile As XmlDocument
         Dim currentElement As XmlElement
-        Dim fromqueue, metki, fromqueueTemp, metkiTemp As String
+        Dim fromqueue, todoFile, fromqueueTemp, metkiTemp As String
         Dim filetext As String
         Dim bytesArray As Byte()
         If oXmlFile Is Nothing Then
@@ -35,11 +35,11 @@ Module BackupXML
             ' and NetID 42 gives "000042".
             fromqueue = localFolder & "PolEvt\" & Format(Now, "yyMMdd_HHmmss") & "_" & Right("00" & CStr(ms), 3) & "_" & Right("00000" & CStr(m_NetID), 6)
             fromqueueTemp = fromqueue & ".tmp"
-            metki = fromqueue & ".todo"
+            todoFile = fromqueue & ".todo"
             Debug.Print(fromqueueTemp & vbCrLf)
             ' FileShare.None keeps other processes from opening the file until the whole batch has
             ' been written and closed.
-            Using m_fileHandle As New FileStream(metki, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+            Using m_fileHandle As New FileStream(todoFile, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
                 Dim target As New UTF8Encoding()
                 ' Only the inner XML is written, as UTF-8, with no XML declaration in front.
                 bytesArray = target.GetBytes(xmlFile.InnerXml)

@@ -121,11 +121,11 @@ error_handler:
     End Sub
 
     Public Sub MarkCtlInError(ByVal key As String)
-        Dim Loop_Renamed As ClassLoopData
+        Dim loopData As ClassLoopData
         On Error GoTo error_handler
 
-        Loop_Renamed = cl.loopData(key)
-        Loop_Renamed.ErrorRaised()
+        loopData = cl.loopData(key)
+        loopData.ErrorRaised()
 
         Exit Sub
         '*****************************************************************************

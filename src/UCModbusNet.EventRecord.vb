@@ -34,8 +34,6 @@ Partial Public Class UCModbusNet
         Dim HexHiByte3 As Object, HexLoByte3 As Object
         Dim HexHiByte4 As Object, HexLoByte4 As Object
 
-        Dim HexMinute As Object, HexHour As Object, HexDay As Object, HexMonth As Object, HexYear As Object
-
         Dim oPol As New PollingMessage
         With Me
             ' Each word splits into hi = value \ 256 and lo = remainder. E.g. 4660 (&H1234) gives
@@ -90,27 +88,28 @@ Partial Public Class UCModbusNet
                 End Select
 
                 ' In lo byte 0, bit 7 is repeated failed trials, bit 6 keypad alarm code, bit 5
-                ' access granted, and bits 0-4 ModuleNumber. E.g. 0xA3 = 163 gives true, false,
-                ' true, module 3.
+                ' access granted, and bits 0-4 the hour. E.g. 0xA3 = 163 gives true, false,
+                ' true, hour 3.
                 .SuccesiveUnsuccefullTrials = ((HexLoByte0 \ &H80) = 1)
                 .KeypadAlarmCode = (((HexLoByte0 - IIf(.SuccesiveUnsuccefullTrials, 128, 0)) \ 64) = 1)
                 .AccessGranted = ((((HexLoByte0 - IIf(.SuccesiveUnsuccefullTrials, 128, 0)) - IIf(.KeypadAlarmCode, 64, 0)) \ 32) = 1)
 
-                Dim ModuleNumber As Object = HexLoByte0 - (IIf(.SuccesiveUnsuccefullTrials, 1, 0) * 128) - (IIf(.KeypadAlarmCode, 1, 0) * 64) - (IIf(.AccessGranted, 1, 0) * 32)
+                Dim HexHour As Object = HexLoByte0 - (IIf(.SuccesiveUnsuccefullTrials, 1, 0) * 128) - (IIf(.KeypadAlarmCode, 1, 0) * 64) - (IIf(.AccessGranted, 1, 0) * 32)
 
-                ' Lo byte 1 splits into JourSemaine (top three bits) and Mois (low five). Hi byte
-                ' 2 splits into FromReaderNumber (high nibble) and Annee (low nibble).
-                Dim PortNumber As Object = HexHiByte1
-                Dim JourSemaine As Object = HexLoByte1 \ 32
-                Dim Mois As Object = HexLoByte1 - JourSemaine * 32
-                Dim FromReaderNumber As Short = HexHiByte2 \ 16
-                Dim Annee As Object = HexHiByte2 - (FromReaderNumber * 16)
-                Dim DateInfo As Object = JourSemaine * 16 + FromReaderNumber
+                ' Hi byte 1 is the minute. Lo byte 1 splits into the second's high bits (top three)
+                ' and the day (low five). Hi byte 2 splits into the second's low bits (high nibble)
+                ' and the month (low nibble).
+                Dim HexMinute As Object = HexHiByte1
+                Dim HexSecondHigh As Object = HexLoByte1 \ 32
+                Dim HexDay As Object = HexLoByte1 - HexSecondHigh * 32
+                Dim HexSecondLow As Short = HexHiByte2 \ 16
+                Dim HexMonth As Object = HexHiByte2 - (HexSecondLow * 16)
+                Dim HexSecond As Object = HexSecondHigh * 16 + HexSecondLow
 
                 ' The base year comes from the local clock, not from the record.
                 yyyy = Year(Now)
 
-                .EventDate = ReturnDate(Mois, Annee, yyyy, ModuleNumber, PortNumber, DateInfo)
+                .EventDate = ReturnDate(HexDay, HexMonth, yyyy, HexHour, HexMinute, HexSecond)
 
                 '// ici on regarde UC a deux bug ::: 1) le mois. Quand l'UC envoi une date, on retrouve aucun déphasage ou deux mois avant
                 '// donc on le regarde : comme technologie deux ont est en 2001, alors si le mois > 3 diff avec le moisactuel
@@ -119,7 +118,7 @@ Partial Public Class UCModbusNet
                     ' record read in January gives a difference of 11, so the date is rebuilt with
                     ' yyyy - 1.
                     yyyy = yyyy - 1
-                    .EventDate = ReturnDate(Mois, Annee, yyyy, ModuleNumber, PortNumber, DateInfo)
+                    .EventDate = ReturnDate(HexDay, HexMonth, yyyy, HexHour, HexMinute, HexSecond)
                 End If
 
                 ' A Date.MinValue from ReturnDate is handled as a malformed record.

@@ -31,15 +31,15 @@ Private Function myConnect() As Boolean
     On Error GoTo ErrorHandler
     Dim res As Long
     Dim noerr As Long
-    Dim Mytest As Long
+    Dim mypid As Long
     Dim sc As ModuleModBus.SerialConfig
     Dim PwdStructure As ModuleModBus.PasswordParams
     If (isTCP) Then
         If (pResetTibbo) Then
             RaiseEventAsync(New errortrtClass("--1", Now & " Reset Tibbo No:" & CStr(TCPReconnectCount), "UCModbusNet WriteData"), ToSendasyncOp)
-            Mytest = Shell(myLocalPath & "udp_conf.exe /ip:" & pIP_Addr & " /cd:_LR /ex", AppWinStyle.MinimizedFocus)
+            mypid = Shell(myLocalPath & "udp_conf.exe /ip:" & pIP_Addr & " /cd:_LR /ex", AppWinStyle.MinimizedFocus)
             ' The TCP connect below is attempted only after WaitOnProgram returns.
-            noerr = AsyncShell.WaitOnProgram(Mytest, False)
+            noerr = AsyncShell.WaitOnProgram(mypid, False)
         End If
         res = myConnectTCP(pIP_Addr, pIP_Port, pTimeout, pProtocol)
         NbReconnect += 1

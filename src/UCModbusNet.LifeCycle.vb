@@ -274,22 +274,22 @@ ehUserControl_InitProperties:
 
     Private Function GetLoopPosition(ByVal Key As String) As Integer
         On Error GoTo ehGetLoopPosition
-        Dim i As Integer, RetryPos As Integer, TimeoutPos As Integer, RetObjValue As Object, FoundRetry As Boolean, FoundTimeOut As Boolean
+        Dim RetryPos As Integer, TimeoutPos As Integer, position As Integer, FoundRetry As Boolean, FoundTimeOut As Boolean
         Dim RetValueRetry As Integer, RetValueTimeout As Integer
         If cl Is Nothing Then Exit Function
 
         ' Of the entries matching Key, only the first (retry) and the last later one (timeout) are
         ' kept. Any in between are overwritten.
-        For RetObjValue = 1 To cl.Count
-            If cl(RetObjValue).Key = Key Then
+        For position = 1 To cl.Count
+            If cl(position).Key = Key Then
                 If RetryPos = 0 Then
-                    RetryPos = RetObjValue
-                    RetValueRetry = cl(RetObjValue).TPLCmd
-                    FoundRetry = cl(RetObjValue).ToRetry
+                    RetryPos = position
+                    RetValueRetry = cl(position).TPLCmd
+                    FoundRetry = cl(position).ToRetry
                 Else
-                    i = RetObjValue
-                    RetValueTimeout = cl(RetObjValue).TPLCmd
-                    FoundTimeOut = cl(RetObjValue).ToRetry
+                    TimeoutPos = position
+                    RetValueTimeout = cl(position).TPLCmd
+                    FoundTimeOut = cl(position).ToRetry
                 End If
             End If
         Next

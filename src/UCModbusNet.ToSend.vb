@@ -390,7 +390,7 @@ EllapsedError:
     Private Sub ToSendReconnect()
         On Error GoTo ToSendReconnectErr
 
-        Dim differedchgt As Integer
+        Dim waitMs As Integer
         Dim skipReconnect As Boolean
         skipReconnect = False
         If options.woReconnect = False Then
@@ -401,11 +401,11 @@ EllapsedError:
             If FirstErrorDate = Date.MinValue Then
 
                 ' Before the first attempt of an outage the wait is WaitFirstPing seconds since
-                ' LastErrorDate. Once FirstErrorDate is set it is WaitNextPing. differedchgt only
+                ' LastErrorDate. Once FirstErrorDate is set it is WaitNextPing. waitMs only
                 ' feeds the log line.
                 If Math.Abs(DateDiff("s", Now, LastErrorDate, FirstDayOfWeek.Sunday)) < options.WaitFirstPing Then
-                    differedchgt = CInt((options.WaitFirstPing - Math.Abs(DateDiff("s", LastErrorDate, Now, FirstDayOfWeek.Sunday))) * 1000)
-                    DebugString("Haven't yet WaitFirstPing (  " & options.WaitFirstPing & ") " & vbCrLf & " Reached Waiting for ( " & CStr(differedchgt) & ") for next ToSend " & vbCrLf, DebugLevelType.Detailed)
+                    waitMs = CInt((options.WaitFirstPing - Math.Abs(DateDiff("s", LastErrorDate, Now, FirstDayOfWeek.Sunday))) * 1000)
+                    DebugString("Haven't yet WaitFirstPing (  " & options.WaitFirstPing & ") " & vbCrLf & " Reached Waiting for ( " & CStr(waitMs) & ") for next ToSend " & vbCrLf, DebugLevelType.Detailed)
                     TryingToConnect = False
                     skipReconnect = True
                 Else
@@ -417,8 +417,8 @@ EllapsedError:
                 ' The wait between later attempts therefore shifts by up to one second.
                 margin = CInt(1 - 2 * Rnd())
                 If Math.Abs(DateDiff("s", Now, LastErrorDate, FirstDayOfWeek.Sunday)) < options.WaitNextPing + margin Then
-                    differedchgt = CInt((options.WaitNextPing - Math.Abs(DateDiff("s", Now, LastErrorDate, FirstDayOfWeek.Sunday))) * 1000)
-                    DebugString("Haven't yet reached WaitPing (  " & options.WaitNextPing & ") " & vbCrLf & " Reached Waiting for ( " & CStr(differedchgt) & ") for next ToSend , margin: " & margin & vbCrLf, DebugLevelType.Detailed)
+                    waitMs = CInt((options.WaitNextPing - Math.Abs(DateDiff("s", Now, LastErrorDate, FirstDayOfWeek.Sunday))) * 1000)
+                    DebugString("Haven't yet reached WaitPing (  " & options.WaitNextPing & ") " & vbCrLf & " Reached Waiting for ( " & CStr(waitMs) & ") for next ToSend , margin: " & margin & vbCrLf, DebugLevelType.Detailed)
                     TryingToConnect = False
                     skipReconnect = True
                 Else

@@ -12,11 +12,11 @@ Partial Public Class UCModbusNet
     Private Function InverseNum(ByRef Number) 'Inverse the 2 bytes of the received data
         ' Any error is skipped, so the function can return a partial result or Nothing.
         On Error Resume Next
-        Dim RemainShort As Object
-        Dim returnShort As Short
-        RemainShort = Number \ 256
-        returnShort = Number - (RemainShort * 256)
-        InverseNum = returnShort * 256 + RemainShort
+        Dim HighByte As Object
+        Dim LowByte As Short
+        HighByte = Number \ 256
+        LowByte = Number - (HighByte * 256)
+        InverseNum = LowByte * 256 + HighByte
     End Function
 
     Private Function ReturnDate(ByRef Mday, ByRef mMonth, ByRef mYear, ByRef mHour, ByRef mMinute, ByRef mSecond) As Date
