@@ -18,8 +18,7 @@ Module BackupXML
         On Error GoTo ErrorHandler
         Dim xmlFile As XmlDocument
         Dim currentElement As XmlElement
-        Dim fromqueue, todoFile, fromqueueTemp, metkiTemp As String
-        Dim filetext As String
+        Dim fromqueue, todoFile, fromqueueTemp As String
         Dim bytesArray As Byte()
         If oXmlFile Is Nothing Then
             xmlFile = New XmlDocument()

@@ -274,7 +274,6 @@ error_handler:
         End If
 
         Dim mypid As Long
-        Dim mystatus As Long
         Dim start As Object
         ' The _BR command is run with one Pause before and after it. The PBR command is run
         ' without them.
@@ -284,13 +283,13 @@ error_handler:
 
             Pause(1)
             mypid = Shell(myLocalPath & "udp_conf.exe /ip:" & pIP_Addr & " /cd:_BR" & TibboBaudRate & " /ex", AppWinStyle.MinimizedFocus)
-            mystatus = AsyncShell.WaitOnProgram(mypid, False)
+            AsyncShell.WaitOnProgram(mypid, False)
             Pause(1)
 
             DebugString("SetTibboBaudRate " & CStr(DateDiff(DateInterval.Second, start, Now())))
         Else
             mypid = Shell(myLocalPath & "udp_conf.exe /ip:" & pIP_Addr & " /cd:PBR" & TibboBaudRate & " /ex", AppWinStyle.MinimizedFocus)
-            mystatus = AsyncShell.WaitOnProgram(mypid, False)
+            AsyncShell.WaitOnProgram(mypid, False)
         End If
         Exit Sub
 error_handler:
@@ -327,7 +326,7 @@ error_handler:
         ' Splits the password into four bytes from its hex text, lowest pair into Byte4. For
         ' example, &H12345678 gives "78" to Byte4, "56" to Byte3, "34" to Byte2 and "12" to Byte1.
         ' The hex text is padded to eight digits, so all four pairs are present.
-        tempStr = COM.Zero(CStr(Hex(lPassword)), 8)
+        tempStr = COM.Zero(Hex(lPassword), 8)
         PreparePasswordStruct.Byte4 = Hex2Dec(Strings.Right(tempStr, 2))
         If Len(tempStr) > 2 Then
             tempStr = Strings.Left(tempStr, Len(tempStr) - 2)
@@ -600,8 +599,6 @@ error_handler:
         ' old link.
         myConnectTCP = ModuleModBus.CloseConnection(IdConnect)
         IdConnect = 0
-        Dim Response() As Byte
-        Response = New Byte(20) {}
         Dim myPasswordStruct As ModuleModBus.PasswordParams
         Dim idConn As Long
         Dim pingok As Boolean

@@ -17,14 +17,14 @@ Partial Public Class UCModbusNet
         If data(0) = 102 Then
             Dim MSTemp As String = StrReverse(UC.COM.Binaire(UC.COM.Zero(Hex$(data(1)), 2))) & StrReverse(UC.COM.Binaire(UC.COM.Zero(Hex$(data(2)), 2)))
             Dim Lctemp As String = StrReverse(UC.COM.Binaire(UC.COM.Zero(Hex$(data(3)), 2))) & StrReverse(UC.COM.Binaire(UC.COM.Zero(Hex$(data(4)), 2)))
-            For I As Object = 1 To 16 Step 1
+            For I As Integer = 1 To 16 Step 1
                 ' Each position gives one digit: the status bit itself when the second bit string
                 ' has 0 there, otherwise 2 (status 0) or 3 (status 1). For example, status "1"
                 ' with "1" gives "3".
-                If Mid(Lctemp, CInt(I), 1) = "0" Then  ' Si conflit ou normal
-                    Analyse0B &= (Mid(MSTemp, CInt(I), 1))
+                If Mid(Lctemp, I, 1) = "0" Then  ' Si conflit ou normal
+                    Analyse0B &= (Mid(MSTemp, I, 1))
                 Else
-                    If Mid(MSTemp, CInt(I), 1) = "0" Then Analyse0B &= ("2") Else Analyse0B &= ("3")
+                    If Mid(MSTemp, I, 1) = "0" Then Analyse0B &= ("2") Else Analyse0B &= ("3")
                 End If
             Next
             ' les huits bits manquants
@@ -34,14 +34,13 @@ Partial Public Class UCModbusNet
             Analyse0B &= StrReverse(UC.COM.Binaire(UC.COM.Zero(Hex$(data(11)), 2))) & StrReverse(UC.COM.Binaire(UC.COM.Zero(Hex$(data(12)), 2)))
             ' The optional words 13 and 14 are merged only when the array reaches index 14.
             If Not UBound(data) < 14 Then
-                MSTemp = "" : Lctemp = ""
                 MSTemp = StrReverse(UC.COM.Binaire(UC.COM.Zero(Hex$(data(13)), 2)))
                 Lctemp = StrReverse(UC.COM.Binaire(UC.COM.Zero(Hex$(data(14)), 2)))
-                For i As Object = 1 To 8 Step 1
-                    If Mid(Lctemp, CInt(i), 1) = "0" Then  ' Si conflit ou normal
-                        Analyse0B &= (Mid(MSTemp, CInt(i), 1))
+                For i As Integer = 1 To 8 Step 1
+                    If Mid(Lctemp, i, 1) = "0" Then  ' Si conflit ou normal
+                        Analyse0B &= (Mid(MSTemp, i, 1))
                     Else
-                        If Mid(MSTemp, CInt(i), 1) = "0" Then Analyse0B &= ("2") Else Analyse0B &= ("3")
+                        If Mid(MSTemp, i, 1) = "0" Then Analyse0B &= ("2") Else Analyse0B &= ("3")
                     End If
                 Next
             End If
@@ -49,7 +48,6 @@ Partial Public Class UCModbusNet
             If Not UBound(data) < 15 Then
                 ' Word 15, when present, follows a " - " separator.
                 Analyse0B &= " - "
-                MSTemp = ""
                 MSTemp = StrReverse(UC.COM.Binaire(UC.COM.Zero(Hex$(data(15)), 2)))
                 Analyse0B &= MSTemp
             End If
@@ -90,11 +88,11 @@ Gestion_Err:
         On Error Resume Next
         ' A failed conversion leaves iNum at 0, so non-numeric input returns 0.
         Dim iNum As Int32 = CInt(Num)
-        If iNum < 0 Then Return CInt(CInt(iNum + 65536))
+        If iNum < 0 Then Return iNum + 65536
         If iNum >= 0 And iNum <= 32767 Then
-            Return CInt(iNum)
+            Return iNum
         Else
-            Return CInt(iNum - 65536)
+            Return iNum - 65536
         End If
     End Function
 

@@ -24,10 +24,8 @@ Partial Public Class UCModbusNet
         End If
 
         Dim tempstring As String
-        Dim EventDate As Date
-        Dim site As Integer
         Dim ii, yyyy As Short
-        Dim bt, PortNum, FromOutputNum, FromReaderNum, FromTransmitterNum As Short
+        Dim bt, PortNum, FromTransmitterNum As Short
         Dim HexHiByte0 As Object, HexLoByte0 As Object
         Dim HexHiByte1 As Object, HexLoByte1 As Object
         Dim HexHiByte2 As Object, HexLoByte2 As Object

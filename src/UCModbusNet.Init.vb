@@ -30,7 +30,6 @@ Partial Public Class UCModbusNet
 Private Function myConnect() As Boolean
     On Error GoTo ErrorHandler
     Dim res As Long
-    Dim noerr As Long
     Dim mypid As Long
     Dim sc As ModuleModBus.SerialConfig
     Dim PwdStructure As ModuleModBus.PasswordParams
@@ -39,7 +38,7 @@ Private Function myConnect() As Boolean
             RaiseEventAsync(New errortrtClass("--1", Now & " Reset Tibbo No:" & CStr(TCPReconnectCount), "UCModbusNet WriteData"), ToSendasyncOp)
             mypid = Shell(myLocalPath & "udp_conf.exe /ip:" & pIP_Addr & " /cd:_LR /ex", AppWinStyle.MinimizedFocus)
             ' The TCP connect below is attempted only after WaitOnProgram returns.
-            noerr = AsyncShell.WaitOnProgram(mypid, False)
+            AsyncShell.WaitOnProgram(mypid, False)
         End If
         res = myConnectTCP(pIP_Addr, pIP_Port, pTimeout, pProtocol)
         NbReconnect += 1
@@ -48,7 +47,7 @@ Private Function myConnect() As Boolean
             RaiseDebugInfoEvent(Now & " " & pIP_Addr & " Reconnect result " & CStr(res) & " Number:" & CStr(NbReconnect), m_NetID)
         End If
         ' myConnectTCP signals failure with -1.
-        myConnect = CBool(res <> -1)
+        myConnect = res <> -1
     ElseIf Not isMODEM Then
         RaiseDebugInfoEvent(Now & " myConnect:Close Connection  COM" & CStr(myport), m_NetID)
         ' The old connection is closed and IdConnect cleared before reopening, so a failed attempt
@@ -87,7 +86,7 @@ Private Function myConnect() As Boolean
     End If
 
     If myConnect Then
-        ModuleModBus.setDebugLevel(CInt(m_DebugLevel))
+        ModuleModBus.setDebugLevel(m_DebugLevel)
     End If
     ' A reconnect is requested only when this attempt failed and stopping was not asked for.
     ShouldReconnect = Not myConnect And Not bStopConnecting
@@ -236,7 +235,6 @@ Public Sub InitializeThreadsAndMutexes() Implements _UCModbusNet.InitializeThrea
         'Asynch 
         ToSendasyncOp = AsyncOperationManager.CreateOperation(GenerateGUID)
 
-        Dim t1 = New WorkerEventHandler(AddressOf ToSend)
         myThread = New Thread(New ThreadStart(AddressOf ToSend))
 
 
@@ -275,8 +273,6 @@ Private Sub TimerListen_Elapsed(ByVal sender As Object, ByVal e As System.Timers
     '02.10.2008 4.1.7.0 status stays to connected even if connection is lost
 
     On Error Resume Next
-    Dim res As Long
-
     DebugString("TimerListen_Tick Entered " & vbCrLf, DebugLevelType.Detailed)
     If m_EventModeKeepAliveYesNo Then
         If isListening Then
@@ -296,7 +292,7 @@ Private Sub TimerListen_Elapsed(ByVal sender As Object, ByVal e As System.Timers
                 StopListen()
                 ' Do a reconnection
 
-                res = ModuleModBus.CloseConnection(IdConnect)
+                ModuleModBus.CloseConnection(IdConnect)
                 StartListen("")
 
                 ' Wakes the thread waiting on NotificationMutex so it sees ShouldReconnect.
@@ -321,7 +317,6 @@ Private Sub timer1_Elapsed1(ByVal sender As Object, ByVal e As System.Timers.Ela
         Try
             DebugString("Timer1_Elapsed::Entered Timer1_Elapsed , thread name " & GetThreadName() & " Events in collection: " & events & vbCrLf, DebugLevelType.Detailed)
 
-            EventItem = New ClassEventToRaise
             ' Collection is 1-based, so item 1 is the oldest entry and events are raised in the
             ' order they were queued.
             EventItem = ColEventsToRaise.Item(1)
@@ -376,10 +371,10 @@ Private Sub timer1_Elapsed1(ByVal sender As Object, ByVal e As System.Timers.Ela
             Dim e1 As String = ""
 
             If (Not ex.StackTrace Is Nothing) Then
-                st = ex.StackTrace.ToString
+                st = ex.StackTrace
             End If
             If (Not ex.Message Is Nothing) Then
-                e1 = ex.Message.ToString
+                e1 = ex.Message
             End If
             If isDBCom4 Then
                 RaiseEvent UCDebugInfo(Now & " UC.Timer1_Elapsed Error " & e1, m_NetID)

@@ -9,7 +9,7 @@ Partial Public Class UCModbusNet
     ' si SetConnectionString n'a pas été jouee sur isTCP ou modem tombe dans un cas d'erreur
     Function ConnectModem(ByVal ModemDeviceName As String, ByVal PhoneNumber As String, ByVal Timeout As Integer, ByVal Protocol As Integer) As Boolean
         On Error GoTo ehConnectModem
-        Dim DP As DialParams, IsDeviceFound As Integer, ctr As Integer, pCallParams As DialParams, lCallHandle As Long, s As String
+        Dim DP As DialParams, lCallHandle As Long
         FirstErrorDate = Nothing
         myTimeout = Timeout
         isTCP = False
@@ -25,7 +25,7 @@ Partial Public Class UCModbusNet
         DP.Timeout = Timeout
         cl = New CollectionLoop()  'holds the definition of the request to be sent
         currentIndex = 1
-        Dim ok As Boolean, i, found As Integer, SecondsBetween As Long, s2 As String = "test", TempDate As Date
+        Dim i, found As Integer, s2 As String = "test", TempDate As Date
         'now look for the modem name
         found = -1
         ' This takes the first line device whose name starts with ModemDeviceName. s2 is refilled
@@ -325,7 +325,7 @@ ehGetLoopPosition:
         On Error GoTo ehReadData
         If clb Is Nothing Then Exit Function
         DebugString("ReadData:: Entered, threadID:" & threadID & vbCrLf, DebugLevelType.Detailed)
-        Dim msg As ModuleModBus.ModbusMsg, i As Integer, j As Integer, s As String, WriteArray() As Short, tempo As Long, k As Integer
+        Dim msg As ModuleModBus.ModbusMsg, i As Integer, s As String, WriteArray() As Short
         msg.Address = CShort(clb.TPLCmd)
         msg.CmdId = clb.ModBusFunction
         msg.Length = CShort(clb.Length)
@@ -364,9 +364,9 @@ ehGetLoopPosition:
 
         ' Only addresses 130 and 194 use m_PollingTimeOut; every other request uses myTimeout.
         If msg.Address = 130 Or msg.Address = 194 Then 'the two cmd where you can write the polling timeout
-            tempo = ModuleModBus.SetTimeout(IdConnect, m_PollingTimeOut)
+            ModuleModBus.SetTimeout(IdConnect, m_PollingTimeOut)
         Else
-            tempo = ModuleModBus.SetTimeout(IdConnect, myTimeout) 'timeout needs to be below 20 for tcp com
+            ModuleModBus.SetTimeout(IdConnect, myTimeout) 'timeout needs to be below 20 for tcp com
         End If
         msg.BaudRate = 0
         DebugString("ReadData , threadID:" & threadID & " Msg:" & Hex(msg.Address) & vbCrLf, DebugLevelType.Detailed)
@@ -395,13 +395,13 @@ ehReadData:
     Private Function WriteData(ByVal cwob As ClassWriteOnceBuff, ByVal threadID As Short) As Short
         On Error GoTo ehWriteData
         If cwob Is Nothing Then Exit Function
-        Dim msg As ModuleModBus.ModbusMsg, i As Integer, s As String, WriteArray() As Short, tempo As Long, k As Integer, idc As Short
+        Dim msg As ModuleModBus.ModbusMsg, i As Integer, s As String, WriteArray() As Short, k As Integer, idc As Short
 
         ' An ID of -1 is a command object, not a frame. It only changes the serial configuration
         ' and returns 0 without sending anything.
-        If CStr(cwob.ID) = "-1" Then 'permanently changes the baud rate without executing any action
+        If cwob.ID = "-1" Then 'permanently changes the baud rate without executing any action
             OutputDebugString(Now & "**permanently changeBaudRate WriteData**")
-            tempo = SetSerialCfg(cwob.AtBaudRate, myParity, myDatabits, myStopBits, True)
+            SetSerialCfg(cwob.AtBaudRate, myParity, myDatabits, myStopBits, True)
             Exit Function
         End If
         DebugString("Entering WriteData , IDConnect = " & IdConnect & ", threadID:" & threadID & vbCrLf, DebugLevelType.Detailed)
@@ -409,9 +409,9 @@ ehReadData:
             ' TPLCmd 88 (87 after the -1 offset) gets m_def_Delay, 50 ms, as its timeout instead
             ' of myTimeout.
             If cwob.Params.TPLCmd - 1 = 87 Then 'reset command for gateways, Force the timeout to be very low
-                tempo = ModuleModBus.SetTimeout(IdConnect, m_def_Delay)
+                ModuleModBus.SetTimeout(IdConnect, m_def_Delay)
             Else
-                tempo = ModuleModBus.SetTimeout(IdConnect, myTimeout)
+                ModuleModBus.SetTimeout(IdConnect, myTimeout)
             End If
         End If
         'comment this line to avoid multiple reconnection to tcp devices

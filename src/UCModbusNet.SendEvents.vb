@@ -29,7 +29,6 @@ Partial Public Class UCModbusNet
                     Do Until ColEventsToRaise.Count = 0
 
                         'look for the next  message in the queue
-                        EventToRaise = New ClassEventToRaise
                         ' The collection object is the lock, so every writer to the queue must
                         ' lock the same object. Item(1) is the oldest entry because Collection is
                         ' 1-based, so notices come out in queue order.
@@ -61,11 +60,11 @@ Partial Public Class UCModbusNet
                             Case ClassEventToRaise.RaiseTypes.TPLErrorLoop
                                 RaiseEvent TPLErrorLoop(EventToRaise.Result, EventToRaise.RaiseKey)
                             Case ClassEventToRaise.RaiseTypes.AlarmOnBus2
-                                RaiseEvent AlarmOnBus2(EventToRaise.CtrAddress, EventToRaise.Data, CByte(EventToRaise.MsgLength))
+                                RaiseEvent AlarmOnBus2(EventToRaise.CtrAddress, EventToRaise.Data, EventToRaise.MsgLength)
                             Case ClassEventToRaise.RaiseTypes.NeedPolling
-                                RaiseEvent NeedPolling(EventToRaise.CtrAddress, EventToRaise.Data, CByte(EventToRaise.MsgLength))
+                                RaiseEvent NeedPolling(EventToRaise.CtrAddress, EventToRaise.Data, EventToRaise.MsgLength)
                             Case ClassEventToRaise.RaiseTypes.GotEvent
-                                RaiseEvent GotEvent(EventToRaise.CtrAddress, EventToRaise.Data, CByte(EventToRaise.MsgLength))
+                                RaiseEvent GotEvent(EventToRaise.CtrAddress, EventToRaise.Data, EventToRaise.MsgLength)
                             Case ClassEventToRaise.RaiseTypes.errortrt
                                 RaiseEvent errortrt(CStr(EventToRaise.Result), EventToRaise.MsgID, EventToRaise.Location)
                             Case ClassEventToRaise.RaiseTypes.DC
@@ -96,14 +95,14 @@ Partial Public Class UCModbusNet
                 DebugString("SendEvents:Error: " & ex.ToString & vbCrLf, DebugLevelType.Functional)
 
                 If Not ex.StackTrace Is Nothing Then
-                    sStack = ex.StackTrace.ToString
+                    sStack = ex.StackTrace
                 End If
 
                 If Not ex.Message Is Nothing Then
-                    sText = ex.Message.ToString
+                    sText = ex.Message
                 End If
                 If isDBCom4 Then RaiseEvent UCDebugInfo(Now & " UC.Timer1_Elapsed Error " & sText, m_NetID)
-                RaiseEvent errortrt(CStr(0), sText, "UCModbusNet SendEvents - m_NetID " & m_NetID & " at:" & sStack)
+                RaiseEvent errortrt("0", sText, "UCModbusNet SendEvents - m_NetID " & m_NetID & " at:" & sStack)
 
             End Try
 
@@ -139,7 +138,6 @@ Partial Public Class UCModbusNet
         Dim formatTPL As PollingMessage
         Dim i As Object
         Dim Base2 As Object
-        Dim j As Object
         Dim ValLen As Short
         Dim TplNewValues() As Short
         Dim IOstatus As String
@@ -192,7 +190,6 @@ Partial Public Class UCModbusNet
                 ' is then reused as the value counter. Types without a Case advance by one element
                 ' only.
                 Base2 = data(i) \ &H40
-                j = data(i) - (Base2 * &H40)
                 Select Case Base2
                     Case 0
                         ' Elements 16 to 31 mark a 10-element block. The other type 0 values mark

@@ -135,8 +135,6 @@ ToSendError:
 
         Dim Current_timeout As Double
 
-        Dim ex As Exception
-
         DebugString("ToSend:: Entered, for Network: " & m_NetID & " On ThreadID " & ToSendThreadID & vbCrLf, DebugLevelType.Functional)
         ' Start with no timeout, so the first pass runs only when ToSendMutex is signaled.
         SetTimeout(-1)
@@ -318,11 +316,10 @@ nextControllerOnLoop:
             End If
 
         Loop
-        ex = Nothing
         ToSendNumber = ToSendNumber - 1
         DebugString("ToSend thread ID " & ToSendThreadID & " has ended" & vbCrLf, DebugLevelType.Functional)
         ToSendMutex = Nothing
-        Me.CompletionMethod(ex, TaskCanceled(ToSendasyncOp.UserSuppliedState), ToSendasyncOp, onToSendCompletedDelegate)
+        Me.CompletionMethod(Nothing, TaskCanceled(ToSendasyncOp.UserSuppliedState), ToSendasyncOp, onToSendCompletedDelegate)
         Exit Sub
 
 
@@ -444,8 +441,6 @@ EllapsedError:
                 If DateDiff("s", FirstErrorDate, Now, FirstDayOfWeek.Sunday) >= m_minSecondError And Not (ComErrorAlreadyRaised) Then
 
                     ComErrorAlreadyRaised = True
-                    Dim ReadOnceBuffFound(1) As Integer
-
                     Dim i As Integer
                     For i = 1 To cl.Count
                         If Not (Strings.Left(cl.Item(i).Key, 2) = "IO") And Not cl.loopData(cl.Item(i).Key).isErrorRaised() Then

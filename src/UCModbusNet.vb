@@ -528,7 +528,6 @@ Partial Public Class UCModbusNet
                 ' Only lifting the pause calls ConditionalToSend(False). Setting the pause just
                 ' stores the flag and notifies.
                 If Not pShouldPause Then
-                    Dim strTaskId As String = GenerateGUID()
                     ConditionalToSend(False)
                 End If
             End If
