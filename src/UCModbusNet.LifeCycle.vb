@@ -274,7 +274,7 @@ ehUserControl_InitProperties:
 
     Private Function GetLoopPosition(ByVal Key As String) As Integer
         On Error GoTo ehGetLoopPosition
-        Dim RetryPos As Integer, TimeoutPos As Integer, position As Integer, FoundRetry As Boolean, FoundTimeOut As Boolean
+        Dim RetryPos As Integer, position As Integer, FoundRetry As Boolean, FoundTimeOut As Boolean
         Dim RetValueRetry As Integer, RetValueTimeout As Integer
         If cl Is Nothing Then Exit Function
 
@@ -287,7 +287,6 @@ ehUserControl_InitProperties:
                     RetValueRetry = cl(position).TPLCmd
                     FoundRetry = cl(position).ToRetry
                 Else
-                    TimeoutPos = position
                     RetValueTimeout = cl(position).TPLCmd
                     FoundTimeOut = cl(position).ToRetry
                 End If
